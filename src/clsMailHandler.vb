@@ -982,7 +982,8 @@ Public Class clsMailHandler
             sMimeMessage = sMimeData.Substring(sMimeData.IndexOf(vbCrLf & vbCrLf) + 4)
             sParts = Split(sBaseMime, vbCrLf)
 
-            sMimeHeader = sMimeData.Substring(0, sMimeData.IndexOf(vbCrLf & vbCrLf))
+            ' The CRLF of the last header line is kept so that ReadMimeHeader can read that line too.
+            sMimeHeader = sMimeData.Substring(0, sMimeData.IndexOf(vbCrLf & vbCrLf) + vbCrLf.Length)
 
             mOutput.ToEmail = ReadMimeHeader("to", sMimeHeader)
             mOutput.ToCC = ReadMimeHeader("cc", sMimeHeader)
@@ -1053,8 +1054,8 @@ Public Class clsMailHandler
                         For x = 0 To sAttach.GetUpperBound(0)
                             If sAttach(x).ToLower.IndexOf("content-type:") > -1 Then
                                 ' This assumes the line starts with "Content-Type: " (14
-                                ' characters) and has a ";" after the type.
-                                aAttach(j).FileType = sAttach(x).Substring(14, sAttach(x).IndexOf(";") - 14) 'Content type is before the first semicolon
+                                ' characters); the type ends at a ";" or at the end of the line.
+                                aAttach(j).FileType = sAttach(x).Substring(14, (sAttach(x) & ";").IndexOf(";") - 14) 'Content type is before the first semicolon
                             ElseIf sAttach(x).ToLower.IndexOf("filename=""") > -1 Then
                                 aAttach(j).Filename = sAttach(x).Substring(sAttach(x).ToLower.IndexOf("filename=""") + "filename=""".Length) 'Get the filename
                                 aAttach(j).Filename = aAttach(j).Filename.Substring(0, aAttach(j).Filename.IndexOf("""")) 'Remove the last quote at the end on the filename

@@ -38,16 +38,18 @@ Public Class clsSMTPServer
                 sSMTPListen.Bind(eLocalEndPointSMTP)
                 sSMTPListen.Listen(10)
                 sSMTPListen.BeginAccept(AddressOf SMTPAccept, sSMTPListen)
+                m_bRunning = True
             Catch ex As Exception
                 cDebug.WriteLine("!! StartServerSMTP caused error: " & ex.Message)
-                Throw New WebException("Could not start POP server. There may already be an application using port 110")
+                Throw New WebException("Could not start SMTP server. There may already be an application using port " & Settings.SMTPPort)
             End Try
         End If
     End Sub
 
     Public Sub StopServer()
         If m_bRunning = True Then
-            sSMTPListen.Shutdown(SocketShutdown.Both)
+            sSMTPListen.Close()
+            m_bRunning = False
         End If
     End Sub
 
