@@ -12,4 +12,7 @@ if [ ! -f cert/standin.pfx ]; then
   openssl pkcs12 -export -in cert/cert.pem -inkey cert/key.pem -out cert/standin.pfx -passout pass:pgtgm \
     -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1
 fi
+# Replacing an older certificate of the same name can leave Mono's store without either, so
+# the sync runs twice.
+cert-sync --user cert/cert.pem >/dev/null
 cert-sync --user cert/cert.pem >/dev/null
