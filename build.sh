@@ -28,6 +28,6 @@ export LANG=en_US.ISO-8859-1
 set +e
 mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" tests/bin/Debug/net48/Tests.dll -noshadow | tee tests/bin/results.txt
 RESULT=${PIPESTATUS[0]}
-[ -n "$XVFB" ] && kill $XVFB
+[ -n "$XVFB" ] && kill $XVFB 2>/dev/null
 grep "Total:" tests/bin/results.txt | sed -E 's/.*Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+).*/echo $((\1-\2-\3)) passed, $((\2+\3)) failed/' | bash
 exit $RESULT
