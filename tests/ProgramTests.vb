@@ -34,15 +34,16 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub DebugLogKeepsEveryLineWhole()
+        Dim sMarker As String = "log test " & Guid.NewGuid.ToString("N") & " "
         Dim tWriters = Enumerable.Range(1, 4).Select(Function(t) Tasks.Task.Run(Sub()
                                                                                    For i As Integer = 1 To 50
-                                                                                       cDebug.WriteLine("log test " & t & "." & i)
+                                                                                       cDebug.WriteLine(sMarker & t & "." & i)
                                                                                    Next
                                                                                End Sub)).ToArray()
         Tasks.Task.WaitAll(tWriters)
-        Dim aLines() As String = File.ReadAllLines(cDebug.LogFile).Where(Function(s) s.Contains("log test ")).ToArray()
+        Dim aLines() As String = File.ReadAllLines(cDebug.LogFile).Where(Function(s) s.Contains(sMarker)).ToArray()
         Assert.Equal(200, aLines.Length)
-        Assert.All(aLines, Sub(s) Assert.Matches("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\.\d{3}  log test \d\.\d+$", s))
+        Assert.All(aLines, Sub(s) Assert.Matches("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\.\d{3}  " & sMarker & "\d\.\d+$", s))
     End Sub
 
     <Fact>
