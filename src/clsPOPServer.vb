@@ -114,14 +114,15 @@ Public Class clsPOPServer
                     Next
                     sReply = "+OK " & iCount & " " & iSize
                 Case "LIST", "UIDL"
+                    i = MailIndex(sArgument)
                     If sArgument = "" Then
                         sReply = "+OK"
                         For i = 0 To aMailIDs.Count - 1
                             If Not CBool(aDeleted(i)) Then sReply &= vbCrLf & (i + 1) & " " & MailInfo(sCommand, i)
                         Next
                         sReply &= vbCrLf & "."
-                    ElseIf MailIndex(sArgument) > -1 Then
-                        sReply = "+OK " & sArgument & " " & MailInfo(sCommand, MailIndex(sArgument))
+                    ElseIf i > -1 Then
+                        sReply = "+OK " & sArgument & " " & MailInfo(sCommand, i)
                     End If
                 Case "RETR"
                     i = MailIndex(sArgument)

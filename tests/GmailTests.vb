@@ -7,11 +7,6 @@ Public Class GmailTests
         StandIn.Restart()
     End Sub
 
-    Private Function Inbox() As clsMailHandler.Message()
-        cGmail.RefreshMessageList()
-        Return cGmail.Messages.Where(Function(m) m.MailID IsNot Nothing).ToArray()
-    End Function
-
     <Fact>
     Public Sub SignInAndListGiveTheInbox()
         Dim mInbox() As clsMailHandler.Message = Inbox()

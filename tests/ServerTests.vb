@@ -99,8 +99,7 @@ Public Class ServerTests
             Assert.StartsWith("250", lcSMTP.Cmd("Subject: menu" & vbCrLf & vbCrLf & "."))
         End Using
         Assert.True(BalloonShown("Successfully " & sBalloon & " message '"))
-        cGmail.RefreshMessageList()
-        Dim mInbox = cGmail.Messages.Where(Function(m) m.MailID IsNot Nothing)
+        Dim mInbox() As clsMailHandler.Message = Inbox()
         Assert.Equal(sIDs, String.Join(",", mInbox.Select(Function(m) m.MailID)))
         Assert.Equal(sRead, String.Join(",", mInbox.Select(Function(m) m.Read)))
     End Sub

@@ -20,10 +20,10 @@ Module StandIn
             pStandIn.WaitForExit()
         End If
         SentFolder = Path.Combine(Path.GetTempPath(), "pgtgm-sent-" & Guid.NewGuid.ToString("N"))
+        If pStandIn Is Nothing Then AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() If Not pStandIn.HasExited Then pStandIn.Kill()
         Dim sStubs As String = Path.Combine(Root, "stubs")
         pStandIn = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" someone secret ""{1}"" 1.0 ""{2}"" ""{3}""",
             Path.Combine(sStubs, "GmailStandIn", "bin", "Debug", "net48", "GmailStandIn.exe"), Path.Combine(sStubs, "inbox"), Path.Combine(sStubs, "cert", "standin.pfx"), SentFolder)) With {.UseShellExecute = False})
-        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() pStandIn.Kill()
         WaitForPort(80)
 
         Settings.Username = "someone"
@@ -44,6 +44,12 @@ Module StandIn
         Next
         Throw New TimeoutException("Nothing listens on port " & iPort)
     End Sub
+
+    ''' <summary>The inbox conversations, as RefreshMessageList leaves them in cGmail.Messages.</summary>
+    Public Function Inbox() As clsMailHandler.Message()
+        cGmail.RefreshMessageList()
+        Return cGmail.Messages.Where(Function(m) m.MailID IsNot Nothing).ToArray()
+    End Function
 
     ''' <summary>A mail with a text part and one base64 attachment holding every byte value.</summary>
     Public ReadOnly AllBytes() As Byte = Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray()
