@@ -256,7 +256,7 @@ Public Class clsMailHandler
 
     ''' <summary>
     ''' [USERNAME], [PASSWORD] and [CLEN] are filled in by GetReq1Bytes. The body ends with CRLF
-    ''' CRLF, which Content-Length leaves out.
+    ''' CRLF, which Content-Length leaves out. The username and password go in URL-encoded.
     ''' </summary>
     Private Const sReq1 As String = _
         "POST /accounts/ServiceLoginBoxAuth HTTP/1.1" & vbCrLf & _
@@ -266,7 +266,7 @@ Public Class clsMailHandler
         "Accept-Language: en-us,en;q=0.5" & vbCrLf & _
         "Accept-Charset: ISO-8859-1,utf-8;q=0.7,*;q=0.7" & vbCrLf & _
         "Keep-Alive: 300" & vbCrLf & _
-        "Connection: keep-alive" & vbCrLf & _
+        "Connection: close" & vbCrLf & _
         "Referer: https://www.google.com/accounts/ServiceLoginBox?service=mail&continue=http%3A%2F%2Fgmail.google.com%2Fgmail" & vbCrLf & _
         "Cookie: Session=en_GB; en_GB" & vbCrLf & _
         "Content-Type: application/x-www-form-urlencoded" & vbCrLf & _
@@ -276,8 +276,8 @@ Public Class clsMailHandler
     Public Function GetReq1Bytes(ByVal sUser As String, ByVal sPass As String) As String
         Dim iContentLength As Short
         GetReq1Bytes = sReq1
-        GetReq1Bytes = GetReq1Bytes.Replace("[USERNAME]", sUser)
-        GetReq1Bytes = GetReq1Bytes.Replace("[PASSWORD]", sPass)
+        GetReq1Bytes = GetReq1Bytes.Replace("[USERNAME]", Uri.EscapeDataString(sUser))
+        GetReq1Bytes = GetReq1Bytes.Replace("[PASSWORD]", Uri.EscapeDataString(sPass))
         ' The body starts after the first blank line, and the trailing CRLF CRLF of the template
         ' is not counted. For example, a body of 100 characters plus those 4 gives a
         ' Content-Length of 100. CShort overflows once the body passes 32767 characters.
@@ -343,13 +343,12 @@ Public Class clsMailHandler
 
             While True
                 iByteCount = ssTest.Receive(bFullBytes) 'Scoop up the cookie
-                ' bFullBytes(1024) holds 1025 bytes. Reading goes on only while each Receive fills
-                ' the whole buffer; the first shorter read ends the loop.
-                If iByteCount < 1025 Then
-                    sRawData += System.Text.Encoding.Default.GetString(bFullBytes, 0, iByteCount)
+                ' The reply may come in pieces of any size, so reading goes on until the server
+                ' closes the connection, as the request's "Connection: close" asks.
+                If iByteCount = 0 Then
                     Exit While
                 Else
-                    sRawData += System.Text.Encoding.Default.GetString(bFullBytes)
+                    sRawData += System.Text.Encoding.Default.GetString(bFullBytes, 0, iByteCount)
                 End If
             End While
         End If
@@ -496,10 +495,9 @@ Public Class clsMailHandler
         Else
             'Sets the appropriate cookies so they are in the correct format to be sent to the server later
             Try
-                ' This keeps the cookie up to and including the "=" before ";". For example,
-                ' "SID=abc=; Path=/" becomes "SID=abc=". If "=;" is missing, IndexOf returns -1,
-                ' the length is 0 and the cookie ends up empty.
-                m_sSIDCookie = m_sSIDCookie.Substring(0, m_sSIDCookie.IndexOf("=;") + 1)
+                ' This keeps the cookie up to its first ";", or all of it when there is none. For
+                ' example, "SID=abc=; Path=/" becomes "SID=abc=" and "SID=abc; Path=/" "SID=abc".
+                m_sSIDCookie = m_sSIDCookie.Substring(0, (m_sSIDCookie & ";").IndexOf(";"))
 
                 ' GV is not sent as a header. It is read from the page text after cookieVal= " up
                 ' to the next quote and prefixed with "GV=".
@@ -639,8 +637,9 @@ Public Class clsMailHandler
                 ExecMessageCommand(sMessageID, MessageCommands.Read)
             End If
 
-            ' A line holding only "." closes a multi-line POP3 reply.
-            OpenMessage = sTempBuffer & vbCrLf & "." & vbCrLf
+            ' A line holding only "." closes a multi-line POP3 reply, so a line of the message
+            ' that starts with "." gets a second one.
+            OpenMessage = sTempBuffer.Replace(vbLf & ".", vbLf & "..") & vbCrLf & "." & vbCrLf
         Catch ex As Exception
             cDebug.WriteLine("!! OpenMessage caused error: " & ex.Message)
         End Try
@@ -670,7 +669,7 @@ Public Class clsMailHandler
             sThings = "act=" & sCommand & "&at=" & GATCookie.Substring(GATCookie.IndexOf("=") + 1) & "&t=" & sMessageID
 
             'Run the command
-            sTemp = DownloadData("https://gmail.google.com/gmail?search=inbox&view=tl&start=0", "Referer: http://gmail.google.com/gmail?search=inbox&view=tl&start=0&init=1&init=1", GVCookie & "; " & GATCookie & "; " & SIDCookie & "; " & SGMCookie, "Content-Type: application/x-www-form-urlencoded", sThings)
+            sTemp = DownloadData("https://gmail.google.com/gmail?search=inbox&view=tl&start=0", "http://gmail.google.com/gmail?search=inbox&view=tl&start=0&init=1&init=1", GVCookie & "; " & GATCookie & "; " & SIDCookie & "; " & SGMCookie, "Content-Type: application/x-www-form-urlencoded", sThings)
         Catch ex As Exception
             cDebug.WriteLine("!! ExecMessageCommand caused error: " & ex.Message)
         End Try
@@ -702,10 +701,11 @@ Public Class clsMailHandler
 
             Dim sCookieArray() As String
             Try
-                ' The Set-Cookie values arrive joined by commas. The first three are taken in a
-                ' fixed order (SID, GAT, SGM), each cut at its first ";", so a change in the order
-                ' the server sends them swaps the cookies.
-                sCookieArray = wcWebClient.ResponseHeaders("Set-Cookie").Split(CChar(","))
+                ' The Set-Cookie values arrive joined by commas; only a comma followed by the next
+                ' cookie's name= parts them, not the one in an Expires date. The first three are
+                ' taken in a fixed order (SID, GAT, SGM), each cut at its first ";", so a change in
+                ' the order the server sends them swaps the cookies.
+                sCookieArray = RegularExpressions.Regex.Split(wcWebClient.ResponseHeaders("Set-Cookie"), ",(?=\s*[^;,=\s]+=)")
                 m_sSIDCookie = sCookieArray(0).Substring(0, sCookieArray(0).IndexOf(";"))
                 m_sGATCookie = sCookieArray(1).Substring(0, sCookieArray(1).IndexOf(";"))
                 m_sSGMCookie = sCookieArray(2).Substring(0, sCookieArray(2).IndexOf(";"))
@@ -1019,11 +1019,10 @@ Public Class clsMailHandler
 
                 Dim sBoundry2 As String = ""
                 j = 0
-                ' This sizes the attachments for exactly one non-attachment part. Split parts are
-                ' preamble, body, attachments and closing tail, so a preamble, a text part, 2
-                ' attachments and a tail give upper bound 4 and two slots. With no attachment the
-                ' array is empty.
-                ReDim aAttach(sParts.GetUpperBound(0) - 3)
+                ' This makes a slot for every part, as any of them may be an attachment; the
+                ' slots left unfilled are cut off after the loop. Split parts are preamble, the
+                ' parts and closing tail, so a text part and 2 attachments give upper bound 4.
+                ReDim aAttach(sParts.GetUpperBound(0) - 2)
 
                 For i = 1 To sParts.GetUpperBound(0) - 1
                     ssMimeHeader = sParts(i).Substring(0, sParts(i).IndexOf(vbCrLf & vbCrLf))
@@ -1073,15 +1072,15 @@ Public Class clsMailHandler
                     End If
                 Next
 
+                ReDim Preserve aAttach(j - 1)
                 mOutput.Attachments = aAttach
-                ' AttachCount counts array slots, not j, the number of attachments actually
-                ' filled.
+                ' AttachCount counts array slots, which are now the j attachments filled.
                 mOutput.AttachCount = CType(mOutput.Attachments.GetUpperBound(0) + 1, Short)
             End If
 
             ' This removes the menu block that the string overload of OpenMessage appends,
-            ' together with everything after it.
-            If mOutput.MessageText.IndexOf("#================== PGtGM Menu ===================#") > -1 Then
+            ' together with everything after it. A mail with no text/plain part has no text.
+            If mOutput.MessageText IsNot Nothing AndAlso mOutput.MessageText.IndexOf("#================== PGtGM Menu ===================#") > -1 Then
                 mOutput.MessageText = mOutput.MessageText.Substring(0, mOutput.MessageText.IndexOf("#================== PGtGM Menu ===================#"))
             End If
 

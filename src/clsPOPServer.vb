@@ -18,6 +18,7 @@ Public Class clsPOPServer
     Dim aMailIDs As New ArrayList
     Dim aMailText As New ArrayList
     Dim aDeleted As New ArrayList
+    Dim sPending As String = ""
 
     Public ReadOnly Property Running() As Boolean
         Get
@@ -59,12 +60,12 @@ Public Class clsPOPServer
         Try
             Dim sPOPTemp As Socket = CType(iAR.AsyncState, Socket)
             Dim sPOP As Socket = sPOPTemp.EndAccept(iAR)
+            ' As in clsSMTPServer, a clsPOPServer of its own holds this connection's session.
+            Dim cSession As New clsPOPServer
 
-            sUser = ""
-            bSignedIn = False
             sPOP.Send(Encoding.Default.GetBytes("+OK PGtGM POP3 server ready." & vbCrLf))
 
-            sPOP.BeginReceive(bDataArray, 0, bDataArray.Length, SocketFlags.None, AddressOf POPData, sPOP)
+            sPOP.BeginReceive(cSession.bDataArray, 0, cSession.bDataArray.Length, SocketFlags.None, AddressOf cSession.POPData, sPOP)
 
             sPOPTemp.BeginAccept(AddressOf POPAccept, sPOPTemp)
         Catch ex As Exception
@@ -82,76 +83,81 @@ Public Class clsPOPServer
                 Exit Sub
             End If
 
-            Dim aInput() As String = Encoding.Default.GetString(bDataArray, 0, iBytesRead).TrimEnd(CChar(vbCr), CChar(vbLf)).Split(" "c)
-            Dim sCommand As String = aInput(0).ToUpper
-            Dim sArgument As String = ""
-            If aInput.Length > 1 Then sArgument = aInput(1)
-            Dim sReply As String = "-ERR PGtGM does not support this command"
-            Dim i As Integer
+            ' Each whole command line is answered in turn; a part of one waits for the next read.
+            sPending &= Encoding.Default.GetString(bDataArray, 0, iBytesRead)
+            Do While sPending.IndexOf(vbCrLf) > -1
+                Dim aInput() As String = sPending.Substring(0, sPending.IndexOf(vbCrLf)).Split(" "c)
+                sPending = sPending.Substring(sPending.IndexOf(vbCrLf) + 2)
+                Dim sCommand As String = aInput(0).ToUpper
+                Dim sArgument As String = ""
+                If aInput.Length > 1 Then sArgument = aInput(1)
+                Dim sReply As String = "-ERR PGtGM does not support this command"
+                Dim i As Integer
 
-            ' Only USER, PASS and QUIT are answered before sign-in.
-            If Not bSignedIn And sCommand <> "USER" And sCommand <> "PASS" And sCommand <> "QUIT" Then sCommand = ""
+                ' Only USER, PASS and QUIT are answered before sign-in.
+                If Not bSignedIn And sCommand <> "USER" And sCommand <> "PASS" And sCommand <> "QUIT" Then sCommand = ""
 
-            Select Case sCommand
-                Case "USER"
-                    sUser = sArgument
-                    sReply = "+OK Send your password"
-                Case "PASS"
-                    If sUser <> "" And sUser = Settings.Username And sArgument = Settings.Password Then
-                        LoadMaildrop()
-                        bSignedIn = True
-                        sReply = "+OK " & aMailIDs.Count & " messages"
-                    Else
-                        sReply = "-ERR Username or password incorrect"
-                    End If
-                Case "STAT"
-                    Dim iCount, iSize As Integer
-                    For i = 0 To aMailIDs.Count - 1
-                        If Not CBool(aDeleted(i)) Then
-                            iCount += 1
-                            iSize += MailSize(i)
+                Select Case sCommand
+                    Case "USER"
+                        sUser = sArgument
+                        sReply = "+OK Send your password"
+                    Case "PASS"
+                        If sUser <> "" And sUser = Settings.Username And sArgument = Settings.Password Then
+                            LoadMaildrop()
+                            bSignedIn = True
+                            sReply = "+OK " & aMailIDs.Count & " messages"
+                        Else
+                            sReply = "-ERR Username or password incorrect"
                         End If
-                    Next
-                    sReply = "+OK " & iCount & " " & iSize
-                Case "LIST", "UIDL"
-                    i = MailIndex(sArgument)
-                    If sArgument = "" Then
-                        sReply = "+OK"
+                    Case "STAT"
+                        Dim iCount As Integer = 0, iSize As Integer = 0
                         For i = 0 To aMailIDs.Count - 1
-                            If Not CBool(aDeleted(i)) Then sReply &= vbCrLf & (i + 1) & " " & MailInfo(sCommand, i)
+                            If Not CBool(aDeleted(i)) Then
+                                iCount += 1
+                                iSize += MailSize(i)
+                            End If
                         Next
-                        sReply &= vbCrLf & "."
-                    ElseIf i > -1 Then
-                        sReply = "+OK " & sArgument & " " & MailInfo(sCommand, i)
-                    End If
-                Case "RETR"
-                    i = MailIndex(sArgument)
-                    If i > -1 Then
-                        ' The text already ends with the closing "." line.
-                        sPOP.Send(Encoding.Default.GetBytes("+OK " & MailSize(i) & " octets" & vbCrLf & CStr(aMailText(i))))
-                        cGmail.ExecMessageCommand(CStr(aMailIDs(i)), clsMailHandler.MessageCommands.Read)
-                        sReply = Nothing
-                    End If
-                Case "DELE"
-                    i = MailIndex(sArgument)
-                    If i > -1 Then
-                        aDeleted(i) = True
-                        sReply = "+OK message " & sArgument & " deleted"
-                    End If
-                Case "RSET"
-                    For i = 0 To aMailIDs.Count - 1
-                        aDeleted(i) = False
-                    Next
-                    sReply = "+OK"
-                Case "NOOP"
-                    sReply = "+OK"
-                Case "QUIT"
-                    sPOP.Send(Encoding.Default.GetBytes("+OK PGtGM POP3 server closing connection" & vbCrLf))
-                    sPOP.Close()
-                    Exit Sub
-            End Select
+                        sReply = "+OK " & iCount & " " & iSize
+                    Case "LIST", "UIDL"
+                        i = MailIndex(sArgument)
+                        If sArgument = "" Then
+                            sReply = "+OK"
+                            For i = 0 To aMailIDs.Count - 1
+                                If Not CBool(aDeleted(i)) Then sReply &= vbCrLf & (i + 1) & " " & MailInfo(sCommand, i)
+                            Next
+                            sReply &= vbCrLf & "."
+                        ElseIf i > -1 Then
+                            sReply = "+OK " & sArgument & " " & MailInfo(sCommand, i)
+                        End If
+                    Case "RETR"
+                        i = MailIndex(sArgument)
+                        If i > -1 Then
+                            ' The text already ends with the closing "." line.
+                            sPOP.Send(Encoding.Default.GetBytes("+OK " & MailSize(i) & " octets" & vbCrLf & CStr(aMailText(i))))
+                            cGmail.ExecMessageCommand(CStr(aMailIDs(i)), clsMailHandler.MessageCommands.Read)
+                            sReply = Nothing
+                        End If
+                    Case "DELE"
+                        i = MailIndex(sArgument)
+                        If i > -1 Then
+                            aDeleted(i) = True
+                            sReply = "+OK message " & sArgument & " deleted"
+                        End If
+                    Case "RSET"
+                        For i = 0 To aMailIDs.Count - 1
+                            aDeleted(i) = False
+                        Next
+                        sReply = "+OK"
+                    Case "NOOP"
+                        sReply = "+OK"
+                    Case "QUIT"
+                        sPOP.Send(Encoding.Default.GetBytes("+OK PGtGM POP3 server closing connection" & vbCrLf))
+                        sPOP.Close()
+                        Exit Sub
+                End Select
 
-            If sReply IsNot Nothing Then sPOP.Send(Encoding.Default.GetBytes(sReply & vbCrLf))
+                If sReply IsNot Nothing Then sPOP.Send(Encoding.Default.GetBytes(sReply & vbCrLf))
+            Loop
 
             Try
                 sPOP.BeginReceive(bDataArray, 0, bDataArray.Length, SocketFlags.None, AddressOf POPData, sPOP)
@@ -161,6 +167,7 @@ Public Class clsPOPServer
 
         Catch ex As Exception
             cDebug.WriteLine("!! POPData caused error: " & ex.Message)
+            CType(iAR.AsyncState, Socket).Close()
         End Try
     End Sub
 

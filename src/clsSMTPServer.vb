@@ -14,6 +14,7 @@ Public Class clsSMTPServer
     Dim sToEmail As String
     Dim sMsgData As String
     Dim bGetData As Boolean
+    Dim sPending As String = ""
 
     Public ReadOnly Property Running() As Boolean
         Get
@@ -57,11 +58,14 @@ Public Class clsSMTPServer
         Try
             Dim sSMTPTemp As Socket = CType(iAR.AsyncState, Socket)
             Dim sSMTP As Socket = sSMTPTemp.EndAccept(iAR)
+            ' A clsSMTPServer of its own holds this connection's buffer and session, apart from
+            ' those of any other connection.
+            Dim cSession As New clsSMTPServer
 
-            sMsgData = ""
+            cSession.sMsgData = ""
             sSMTP.Send(Encoding.Default.GetBytes("220 localhost PGtGM server ready." & vbCrLf))
 
-            sSMTP.BeginReceive(bDataArray, 0, bDataArray.Length, SocketFlags.None, AddressOf SMTPData, sSMTP)
+            sSMTP.BeginReceive(cSession.bDataArray, 0, cSession.bDataArray.Length, SocketFlags.None, AddressOf cSession.SMTPData, sSMTP)
 
             sSMTPTemp.BeginAccept(AddressOf SMTPAccept, sSMTPTemp)
         Catch ex As Exception
@@ -79,84 +83,106 @@ Public Class clsSMTPServer
                 Exit Sub
             End If
 
-            Dim sInputData As String = Encoding.Default.GetString(bDataArray, 0, iBytesRead)
-            If bGetData Then
-                If sInputData.IndexOf(vbCrLf & "." & vbCrLf) > -1 Then
-                    bGetData = False
+            ' What has come in is taken a command line, or a message up to its end marker, at a
+            ' time; a part not yet whole waits in sPending for the next read.
+            sPending &= Encoding.Default.GetString(bDataArray, 0, iBytesRead)
+            Do While sPending.IndexOf(vbCrLf) > -1 Or (bGetData And sPending.Length > 0)
+                Dim sInputData As String = sPending
+                sPending = ""
+                If bGetData Then
+                    ' The end marker may be split over two reads, so it is looked for in all the data
+                    ' so far.
+                    sInputData = sMsgData & sInputData
+                    sMsgData = ""
+                    If sInputData.IndexOf(vbCrLf & "." & vbCrLf) > -1 Then
+                        bGetData = False
 
-                    sInputData = sInputData.Substring(0, sInputData.IndexOf(vbCrLf & "." & vbCrLf))
-                    sMsgData &= sInputData
+                        sPending = sInputData.Substring(sInputData.IndexOf(vbCrLf & "." & vbCrLf) + 5)
+                        sInputData = sInputData.Substring(0, sInputData.IndexOf(vbCrLf & "." & vbCrLf))
+                        sMsgData &= sInputData
 
-                    If sToEmail.ToLower.IndexOf("@pgtgm") = -1 Then
-                        ' regular email
-                        If cGmail.SendEmail(sToEmail, sMsgData) = True Then
-                            sSMTP.Send(Encoding.Default.GetBytes("250 Message received: PGtGM@localhost" & vbCrLf))
-                        Else
-                            sSMTP.Send(Encoding.Default.GetBytes("500 Message was not sent. Please check PGtGM debug log" & vbCrLf))
-                        End If
-                    Else
-                        ' we've done an admin command - check this is being sent locally
-                        If sSMTP.RemoteEndPoint.ToString.IndexOf("127.0.0.1") > -1 Then
-                            Dim sCommandText As String
-                            sCommandText = sToEmail.Substring(0, sToEmail.ToLower.IndexOf("@pgtgm"))
-
-                            If ExecuteAdminCmd(sCommandText) Then
+                        If sToEmail.ToLower.IndexOf("@pgtgm") = -1 Then
+                            ' regular email
+                            If cGmail.SendEmail(sToEmail, sMsgData) = True Then
                                 sSMTP.Send(Encoding.Default.GetBytes("250 Message received: PGtGM@localhost" & vbCrLf))
                             Else
-                                sSMTP.Send(Encoding.Default.GetBytes("500 Command not exec. Please check PGtGM debug log" & vbCrLf))
+                                sSMTP.Send(Encoding.Default.GetBytes("500 Message was not sent. Please check PGtGM debug log" & vbCrLf))
                             End If
-                        End If
-                    End If
-                Else
-                    sMsgData &= sInputData
-                End If
-            Else
-                sInputData = sInputData.Substring(0, sInputData.Length - 2)
-
-                Select Case sInputData.Substring(0, 4).ToUpper
-                    Case "HELO"
-                        sSMTP.Send(Encoding.Default.GetBytes("250 localhost" & vbCrLf))
-                    Case "MAIL"
-                        sFromEmail = sInputData.Substring(sInputData.IndexOf(":") + 1)
-                        sFromEmail = sFromEmail.Trim(" "c, CChar("<"), CChar(">"))
-
-                        If sFromEmail.ToLower.IndexOf(Settings.Username.ToLower) > -1 Then
-                            sSMTP.Send(Encoding.Default.GetBytes("250 Sender <" & sFromEmail & "> Ok" & vbCrLf))
                         Else
-                            sSMTP.Send(Encoding.Default.GetBytes("550 PGtGM does not allow external relay from other accounts" & vbCrLf))
-                        End If
-                    Case "RCPT"
-                        sToEmail = sInputData.Substring(sInputData.IndexOf(":") + 1)
-                        sToEmail = sToEmail.Trim(" "c, CChar("<"), CChar(">"))
-
-                        ' check if it's an admin command
-                        If sToEmail.ToLower.IndexOf("@pgtgm") > -1 Then
-
-                            ' only allow if it's from localhost
+                            ' we've done an admin command - check this is being sent locally
                             If sSMTP.RemoteEndPoint.ToString.IndexOf("127.0.0.1") > -1 Then
-                                sSMTP.Send(Encoding.Default.GetBytes("250 Recipient <" & sToEmail & "> Ok" & vbCrLf))
+                                Dim sCommandText As String
+                                sCommandText = sToEmail.Substring(0, sToEmail.ToLower.IndexOf("@pgtgm"))
+
+                                If ExecuteAdminCmd(sCommandText) Then
+                                    sSMTP.Send(Encoding.Default.GetBytes("250 Message received: PGtGM@localhost" & vbCrLf))
+                                Else
+                                    sSMTP.Send(Encoding.Default.GetBytes("500 Command not exec. Please check PGtGM debug log" & vbCrLf))
+                                End If
                             Else
-                                ' command came from non-local net
                                 sSMTP.Send(Encoding.Default.GetBytes("500 Admin commands can only be executed by local users." & vbCrLf))
                             End If
-                        Else
-                            sSMTP.Send(Encoding.Default.GetBytes("250 Recipient <" & sToEmail & "> Ok" & vbCrLf))
                         End If
-                    Case "DATA"
-                        bGetData = True
-                        sSMTP.Send(Encoding.Default.GetBytes("354 Ok Send data ending with <CRLF>.<CRLF>" & vbCrLf))
-                    Case "QUIT"
-                        sSMTP.Send(Encoding.Default.GetBytes("221 localhost PGtGM smtp server closing connection" & vbCrLf))
-                        sSMTP.Close()
-                    Case "RSET"
-                        sFromEmail = ""
-                        sToEmail = ""
-                        sMsgData = ""
-                        sSMTP.Send(Encoding.Default.GetBytes("250 conversation reset" & vbCrLf))
-                    Case Else
-                        sSMTP.Send(Encoding.Default.GetBytes("500 PGtGM does not support this command" & vbCrLf))
-                End Select
-            End If
+                    Else
+                        sMsgData &= sInputData
+                    End If
+                Else
+                    ' A command is taken once its line is whole; what follows it waits its turn.
+                    sPending = sInputData.Substring(sInputData.IndexOf(vbCrLf) + 2)
+                    sInputData = sInputData.Substring(0, sInputData.IndexOf(vbCrLf))
+
+                    Select Case Left(sInputData, 4).ToUpper
+                        Case "HELO"
+                            sSMTP.Send(Encoding.Default.GetBytes("250 localhost" & vbCrLf))
+                        Case "MAIL"
+                            sFromEmail = sInputData.Substring(sInputData.IndexOf(":") + 1)
+                            sFromEmail = sFromEmail.Trim(" "c, CChar("<"), CChar(">"))
+
+                            If sFromEmail.ToLower.IndexOf(Settings.Username.ToLower) > -1 Then
+                                sSMTP.Send(Encoding.Default.GetBytes("250 Sender <" & sFromEmail & "> Ok" & vbCrLf))
+                            Else
+                                sFromEmail = ""
+                                sSMTP.Send(Encoding.Default.GetBytes("550 PGtGM does not allow external relay from other accounts" & vbCrLf))
+                            End If
+                        Case "RCPT"
+                            sToEmail = sInputData.Substring(sInputData.IndexOf(":") + 1)
+                            sToEmail = sToEmail.Trim(" "c, CChar("<"), CChar(">"))
+
+                            ' check if it's an admin command
+                            If sToEmail.ToLower.IndexOf("@pgtgm") > -1 Then
+
+                                ' only allow if it's from localhost
+                                If sSMTP.RemoteEndPoint.ToString.IndexOf("127.0.0.1") > -1 Then
+                                    sSMTP.Send(Encoding.Default.GetBytes("250 Recipient <" & sToEmail & "> Ok" & vbCrLf))
+                                Else
+                                    ' command came from non-local net
+                                    sSMTP.Send(Encoding.Default.GetBytes("500 Admin commands can only be executed by local users." & vbCrLf))
+                                End If
+                            Else
+                                sSMTP.Send(Encoding.Default.GetBytes("250 Recipient <" & sToEmail & "> Ok" & vbCrLf))
+                            End If
+                        Case "DATA"
+                            ' Only a sender that MAIL accepted may send; each message starts afresh.
+                            If sFromEmail = "" Then
+                                sSMTP.Send(Encoding.Default.GetBytes("503 PGtGM needs an accepted MAIL FROM first" & vbCrLf))
+                            Else
+                                bGetData = True
+                                sMsgData = ""
+                                sSMTP.Send(Encoding.Default.GetBytes("354 Ok Send data ending with <CRLF>.<CRLF>" & vbCrLf))
+                            End If
+                        Case "QUIT"
+                            sSMTP.Send(Encoding.Default.GetBytes("221 localhost PGtGM smtp server closing connection" & vbCrLf))
+                            sSMTP.Close()
+                        Case "RSET"
+                            sFromEmail = ""
+                            sToEmail = ""
+                            sMsgData = ""
+                            sSMTP.Send(Encoding.Default.GetBytes("250 conversation reset" & vbCrLf))
+                        Case Else
+                            sSMTP.Send(Encoding.Default.GetBytes("500 PGtGM does not support this command" & vbCrLf))
+                    End Select
+                End If
+            Loop
 
             Try
                 sSMTP.BeginReceive(bDataArray, 0, bDataArray.Length, SocketFlags.None, AddressOf SMTPData, sSMTP)
@@ -166,6 +192,8 @@ Public Class clsSMTPServer
 
         Catch ex As Exception
             cDebug.WriteLine("!! SMTPData caused error: " & ex.Message)
+            ' The session cannot go on, so the client is not left waiting for an answer.
+            CType(iAR.AsyncState, Socket).Close()
         End Try
     End Sub
 
@@ -184,6 +212,8 @@ Public Class clsSMTPServer
                 Case "REA"
                     cGmail.ExecMessageCommand(aCommandText(1), clsMailHandler.MessageCommands.Read)
                     fTray.ShowBalloon("PGtGM Admin Command", "Successfully marked as read message '" & aCommandText(1) & "'")
+                Case Else
+                    Throw New ArgumentException("Unknown admin command " & aCommandText(0))
             End Select
 
             ExecuteAdminCmd = True

@@ -60,7 +60,7 @@ Public Class GmailTests
     Public Sub OpenMessageForTheMailClientAddsTheMenuAndMarksItRead()
         Dim sText As String = cGmail.OpenMessage("1003", True, True)
         Assert.StartsWith("From: Build Robot <robot@builds.example.net>" & vbCrLf, sText)
-        Assert.Contains("All 42 jobs passed." & vbCrLf, sText)
+        Assert.Contains("All 42 jobs passed." & vbCrLf & "..NET tests: 120 passed." & vbCrLf, sText)
         Assert.Contains("#================== PGtGM Menu ===================#" & vbCrLf & "Delete from Gmail inbox:   mailto:del|1003@PGtGM" & vbCrLf, sText)
         Assert.EndsWith("mailto:rea|1003@PGtGM" & vbCrLf & vbCrLf & "." & vbCrLf, sText)
         Assert.Equal("True", Inbox()(1).Read)

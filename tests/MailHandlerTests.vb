@@ -2,9 +2,9 @@
 Public Class MimeTests
     <Fact>
     Public Sub GetReq1BytesFillsInTheAccountAndCountsTheBody()
-        Dim sRequest As String = cGmail.GetReq1Bytes("someone", "pa55")
+        Dim sRequest As String = cGmail.GetReq1Bytes("someone", "pa&5+%")
         Dim sBody As String = sRequest.Substring(sRequest.IndexOf(vbCrLf & vbCrLf) + 4)
-        Assert.Contains("&Email=someone%40gmail.com&Passwd=pa55&", sBody)
+        Assert.Contains("&Email=someone%40gmail.com&Passwd=pa%265%2B%25&", sBody)
         Assert.EndsWith(vbCrLf & vbCrLf, sBody)
         Assert.Contains("Content-Length: " & (sBody.Length - 4) & vbCrLf, sRequest)
     End Sub
@@ -36,6 +36,11 @@ Public Class MimeTests
             "--B1" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "plain body" & vbCrLf & "--B1" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf & "<b>html</b>" & vbCrLf & "--B1--")
         Assert.Equal("plain body" & vbCrLf, mMessage.MessageText)
         Assert.Equal(0, mMessage.AttachCount)
+
+        ' A mail with no plain part still gives its recipient and subject.
+        mMessage = cGmail.MimeDecoder("", "To: a@x.com" & vbCrLf & "Subject: Hi" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf & "<b>html</b>")
+        Assert.Equal("a@x.com", mMessage.ToEmail)
+        Assert.Equal("Hi", mMessage.Subject)
     End Sub
 
     <Fact>

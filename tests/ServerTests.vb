@@ -32,6 +32,10 @@ Public Class ServerTests
             Assert.StartsWith("-ERR", lcPOP.Cmd("LIST"))
             Assert.StartsWith("+OK", lcPOP.Cmd("USER someone"))
             Assert.StartsWith("+OK", lcPOP.Cmd("PASS secret"))
+            ' A second client has a session of its own, which leaves this one signed in.
+            Using lcOther As New LineClient(2110)
+                Assert.StartsWith("+OK", lcOther.Reply())
+            End Using
 
             Assert.Equal({"1 1001", "2 1003"}, lcPOP.Multi("UIDL"))
             Assert.Equal("+OK 2 1003", lcPOP.Cmd("UIDL 2"))
@@ -50,7 +54,8 @@ Public Class ServerTests
             Assert.Equal({"1 1001", "2 1003"}, lcPOP.Multi("UIDL"))
             Assert.StartsWith("-ERR", lcPOP.Cmd("LIST 3"))
             Assert.StartsWith("-ERR", lcPOP.Cmd("TOP 1 0"))
-            Assert.Equal("+OK", lcPOP.Cmd("NOOP"))
+            Assert.Equal("+OK", lcPOP.Cmd("NOOP" & vbCrLf & "NOOP"))
+            Assert.Equal("+OK", lcPOP.Reply())
             Assert.StartsWith("+OK", lcPOP.Cmd("QUIT"))
         End Using
 
@@ -70,17 +75,34 @@ Public Class ServerTests
             Assert.StartsWith("220", lcSMTP.Reply())
             Assert.StartsWith("250", lcSMTP.Cmd("HELO client"))
             Assert.StartsWith("550", lcSMTP.Cmd("MAIL FROM:<other@example.com>"))
+            ' A refused sender gets no further, even from a client that goes on.
+            Assert.StartsWith("250", lcSMTP.Cmd("RCPT TO:<a@example.com>"))
+            Assert.StartsWith("503", lcSMTP.Cmd("DATA"))
             Assert.StartsWith("250", lcSMTP.Cmd("RSET"))
             Assert.StartsWith("250", lcSMTP.Cmd("MAIL FROM:<someone@gmail.com>"))
             Assert.StartsWith("250", lcSMTP.Cmd("RCPT TO:<a@example.com>"))
             Assert.StartsWith("500", lcSMTP.Cmd("VRFY someone"))
             Assert.StartsWith("354", lcSMTP.Cmd("DATA"))
+            ' A second client meanwhile has a session of its own.
+            Using lcOther As New LineClient(2025)
+                Assert.StartsWith("220", lcOther.Reply())
+                Assert.StartsWith("250", lcOther.Cmd("HELO other"))
+            End Using
             Assert.StartsWith("250", lcSMTP.Cmd(MixedMail() & "."))
             Assert.True(BalloonShown("Message sent to a@example.com"))
+
+            ' A second mail: two commands in one write, and the end marker split over two.
+            Assert.StartsWith("250", lcSMTP.Cmd("MAIL FROM:<someone@gmail.com>" & vbCrLf & "RCPT TO:<b@example.com>"))
+            Assert.StartsWith("250", lcSMTP.Reply())
+            Assert.StartsWith("354", lcSMTP.Cmd("DATA"))
+            lcSMTP.Send("To: b@example.com" & vbCrLf & "Subject: Second" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "Second mail" & vbCrLf & ".")
+            Thread.Sleep(200)
+            Assert.StartsWith("250", lcSMTP.Cmd(""))
             Assert.StartsWith("221", lcSMTP.Cmd("QUIT"))
         End Using
         Assert.Contains("To: a@example.com" & vbCrLf & "Cc: c@example.com" & vbCrLf, File.ReadAllText(Path.Combine(SentFolder, "1", "mail.txt")))
         Assert.Equal(AllBytes, File.ReadAllBytes(Path.Combine(SentFolder, "1", "all.bin")))
+        Assert.Equal("To: b@example.com" & vbCrLf & "Cc: " & vbCrLf & "Subject: Second" & vbCrLf & vbCrLf & "Second mail" & vbCrLf, File.ReadAllText(Path.Combine(SentFolder, "2", "mail.txt")))
     End Sub
 
     <Theory>

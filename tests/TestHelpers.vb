@@ -51,12 +51,13 @@ Module StandIn
         Return cGmail.Messages.Where(Function(m) m.MailID IsNot Nothing).ToArray()
     End Function
 
-    ''' <summary>A mail with a text part and one base64 attachment holding every byte value.</summary>
+    ''' <summary>A mail with a text part, an HTML copy of it and one base64 attachment holding every byte value.</summary>
     Public ReadOnly AllBytes() As Byte = Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray()
 
     Public Function MixedMail() As String
         Return "From: someone@gmail.com" & vbCrLf & "To: a@example.com" & vbCrLf & "Cc: c@example.com" & vbCrLf & "Subject: Report" & vbCrLf &
             "Content-Type: multipart/mixed; boundary=""XYZ""" & vbCrLf & vbCrLf & "--XYZ" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "See the file." & vbCrLf &
+            "--XYZ" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf & "<p>See the file.</p>" & vbCrLf &
             "--XYZ" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf &
             "Content-Disposition: attachment; filename=""all.bin""" & vbCrLf & vbCrLf & Convert.ToBase64String(AllBytes, Base64FormattingOptions.InsertLineBreaks) & vbCrLf & vbCrLf & "--XYZ--" & vbCrLf
     End Function
@@ -88,9 +89,13 @@ Class LineClient
         Return srReader.ReadLine()
     End Function
 
+    Public Sub Send(ByVal sText As String)
+        Dim bText() As Byte = Encoding.GetEncoding(28591).GetBytes(sText)
+        tcClient.GetStream.Write(bText, 0, bText.Length)
+    End Sub
+
     Public Function Cmd(ByVal sLine As String) As String
-        Dim bLine() As Byte = Encoding.GetEncoding(28591).GetBytes(sLine & vbCrLf)
-        tcClient.GetStream.Write(bLine, 0, bLine.Length)
+        Send(sLine & vbCrLf)
         Return Reply()
     End Function
 

@@ -169,10 +169,12 @@ Module GmailStandIn
                 sResponse &= "Set-Cookie: " & sCookie & vbCrLf
             Next
             If sPage Is Nothing Then sPage = "Not found"
-            sResponse &= "Content-Length: " & Latin1.GetByteCount(sPage) & vbCrLf & vbCrLf & sPage
-            Dim bResponse() As Byte = Latin1.GetBytes(sResponse)
-            sStream.Write(bResponse, 0, bResponse.Length)
-            sStream.Flush()
+            sResponse &= "Content-Length: " & Latin1.GetByteCount(sPage) & vbCrLf & vbCrLf
+            ' The head and the page go in writes of their own, so the reply arrives in pieces.
+            For Each bResponse As Byte() In {Latin1.GetBytes(sResponse), Latin1.GetBytes(sPage)}
+                sStream.Write(bResponse, 0, bResponse.Length)
+                sStream.Flush()
+            Next
             sStream.Close()
         Catch ex As Exception
             Console.WriteLine("!! " & ex.Message)
@@ -213,9 +215,10 @@ Module GmailStandIn
         Dim cConversation As Conversation = If(dQuery.ContainsKey("th"), lConversations.FirstOrDefault(Function(c) c.Id = dQuery("th")), Nothing)
         Select Case If(dQuery.ContainsKey("view"), dQuery("view"), "")
             Case "tl"
-                lSetCookies.Add("SID=" & sSID & "; Path=/")
-                lSetCookies.Add("GAT=" & sSession.GAT & "; Path=/")
-                lSetCookies.Add("SGM=" & sSession.SGM & "; Path=/")
+                Dim sExpires As String = "; Expires=" & DateTime.UtcNow.AddYears(1).ToString("R") & "; Path=/"
+                lSetCookies.Add("SID=" & sSID & sExpires)
+                lSetCookies.Add("GAT=" & sSession.GAT & sExpires)
+                lSetCookies.Add("SGM=" & sSession.SGM & sExpires)
                 Return InboxList()
             Case "cv"
                 If cConversation Is Nothing Then Return Nothing
@@ -246,7 +249,7 @@ Module GmailStandIn
             Console.WriteLine("Sign-in refused")
             Return "<html><body>Username and password do not match.</body></html>"
         End If
-        Dim sSID As String = NewToken() & "="
+        Dim sSID As String = NewToken()
         Dim sSession As New Session With {.GV = NewToken(), .GAT = NewToken(), .SGM = NewToken()}
         dSessions(sSID) = sSession
         lSetCookies.Add("SID=" & sSID & "; Path=/; Domain=.google.com")
