@@ -62,7 +62,6 @@ Public Class clsSMTPServer
             ' those of any other connection.
             Dim cSession As New clsSMTPServer
 
-            cSession.sMsgData = ""
             sSMTP.Send(Encoding.Default.GetBytes("220 localhost PGtGM server ready." & vbCrLf))
 
             sSMTP.BeginReceive(cSession.bDataArray, 0, cSession.bDataArray.Length, SocketFlags.None, AddressOf cSession.SMTPData, sSMTP)
@@ -90,15 +89,17 @@ Public Class clsSMTPServer
                 Dim sInputData As String = sPending
                 sPending = ""
                 If bGetData Then
-                    ' The end marker may be split over two reads, so it is looked for in all the data
-                    ' so far.
+                    ' The end marker may be split over two reads, so the search starts just before
+                    ' the new data, in what is already held.
+                    Dim iFrom As Integer = Math.Max(0, sMsgData.Length - 4)
                     sInputData = sMsgData & sInputData
                     sMsgData = ""
-                    If sInputData.IndexOf(vbCrLf & "." & vbCrLf) > -1 Then
+                    Dim iEnd As Integer = sInputData.IndexOf(vbCrLf & "." & vbCrLf, iFrom)
+                    If iEnd > -1 Then
                         bGetData = False
 
-                        sPending = sInputData.Substring(sInputData.IndexOf(vbCrLf & "." & vbCrLf) + 5)
-                        sInputData = sInputData.Substring(0, sInputData.IndexOf(vbCrLf & "." & vbCrLf))
+                        sPending = sInputData.Substring(iEnd + 5)
+                        sInputData = sInputData.Substring(0, iEnd)
                         sMsgData &= sInputData
 
                         If sToEmail.ToLower.IndexOf("@pgtgm") = -1 Then
