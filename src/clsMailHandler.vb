@@ -556,7 +556,7 @@ Public Class clsMailHandler
                 sMessageParts = Split(sSubParts(i), """,""")
                 ' Splitting the first field on quotes puts the ID at index 1 and the sender name
                 ' at index 3.
-                sHolderArray = sMessageParts(0).Split(CChar(""""))
+                sHolderArray = sMessageParts(0).Split(""""c)
                 mTempArray(i).MailID = sHolderArray(1) 'Message ID, e.g. rp
                 mTempArray(i).FromName = sHolderArray(3) 'From name, e.g. FirstName LastName
                 mTempArray(i).FromEmail = sMessageParts(1) 'Contains "emailheader1",emailheader2",time,trimmedmailheader,To name,To email,,,,,,,,,"msgbodypreview"\n
@@ -570,7 +570,7 @@ Public Class clsMailHandler
             Next
 
             sHeaders2 = Split(sSubParts(sSubParts.GetUpperBound(0)), """,""")
-            sHolderArray = sHeaders2(0).Split(CChar(""""))
+            sHolderArray = sHeaders2(0).Split(""""c)
             mTempMsg.MailID = sHolderArray(1) 'Message ID, e.g. rp
             mTempMsg.FromName = sHolderArray(3) 'From name, e.g. FirstName LastName
             mTempMsg.FromEmail = sHeaders2(1)
@@ -858,30 +858,30 @@ Public Class clsMailHandler
             sTemp &= GATCookie.Substring(GATCookie.IndexOf("=") + 1) & vbCrLf
             sTemp &= sBoundry & vbCrLf
             sTemp &= "Content-Disposition: form-data; name=""to""" & vbCrLf & vbCrLf
-            sTemp &= CType(mData, Message).ToEmail & vbCrLf
+            sTemp &= mData.ToEmail & vbCrLf
             sTemp &= sBoundry & vbCrLf
             sTemp &= "Content-Disposition: form-data; name=""cc""" & vbCrLf & vbCrLf
-            sTemp &= CType(mData, Message).ToCC & vbCrLf
+            sTemp &= mData.ToCC & vbCrLf
             sTemp &= sBoundry & vbCrLf
             sTemp &= "Content-Disposition: form-data; name=""bcc""" & vbCrLf & vbCrLf
             sTemp &= vbCrLf
             sTemp &= sBoundry & vbCrLf
             sTemp &= "Content-Disposition: form-data; name=""subject""" & vbCrLf & vbCrLf
-            sTemp &= CType(mData, Message).Subject & vbCrLf
+            sTemp &= mData.Subject & vbCrLf
             sTemp &= sBoundry & vbCrLf
             sTemp &= "Content-Disposition: form-data; name=""msgbody""" & vbCrLf & vbCrLf
-            sTemp &= CType(mData, Message).MessageText & vbCrLf
+            sTemp &= mData.MessageText & vbCrLf
 
 
             ' Attachments is Nothing when there are none, so the count is checked first.
-            If CType(mData, Message).AttachCount > 0 Then
-                For i As Short = 0 To CType(mData, Message).Attachments.GetUpperBound(0)
+            If mData.AttachCount > 0 Then
+                For i As Short = 0 To mData.Attachments.GetUpperBound(0)
                     sTemp &= sBoundry & vbCrLf
-                    sTemp &= "Content-Disposition: form-data; name=""file" & i & """; filename=""" & CType(mData, Message).Attachments(i).Filename & """" & vbCrLf
-                    sTemp &= "Content-Type: " & CType(mData, Message).Attachments(i).FileType & vbCrLf & vbCrLf
+                    sTemp &= "Content-Disposition: form-data; name=""file" & i & """; filename=""" & mData.Attachments(i).Filename & """" & vbCrLf
+                    sTemp &= "Content-Type: " & mData.Attachments(i).FileType & vbCrLf & vbCrLf
                     ' Bytes are turned into text with Encoding.Default here and back into bytes
                     ' with the same encoding in DownloadData.
-                    sTemp &= Encoding.Default.GetString(CType(mData, Message).Attachments(i).FileData) & vbCrLf
+                    sTemp &= Encoding.Default.GetString(mData.Attachments(i).FileData) & vbCrLf
                 Next
             End If
 
@@ -904,9 +904,9 @@ Public Class clsMailHandler
             ' The header is matched first at the start of a line after a CRLF. Without that, a
             ' match is accepted only at position 0, the very first header line. Indexes found in
             ' the lower-cased copy are used on the original string.
-            iStart = sAllMimeHeaders.ToLower.IndexOf(CStr(vbCrLf & sMimeHeader & ": "), 0)
+            iStart = sAllMimeHeaders.ToLower.IndexOf(vbCrLf & sMimeHeader & ": ", 0)
             If iStart = -1 Then
-                iStart = sAllMimeHeaders.ToLower.IndexOf(CStr(sMimeHeader & ": "), 0)
+                iStart = sAllMimeHeaders.ToLower.IndexOf(sMimeHeader & ": ", 0)
                 If iStart <> 0 Then Exit Try
                 iStart += (sMimeHeader & ": ").Length
             Else
@@ -938,7 +938,7 @@ Public Class clsMailHandler
                     ' CC is handled like TO, except that angle brackets are also trimmed off each
                     ' line.
                     Do While sTemp.Substring(sTemp.Length - 1, 1) = ","
-                        sTemp = sTemp.Trim(CType(",", Char()))
+                        sTemp = sTemp.Trim(","c)
                         iStart = iEnd + vbCrLf.Length
                         iEnd = sAllMimeHeaders.IndexOf(vbCrLf, iStart)
                         sTemp = sTemp & ", " & sAllMimeHeaders.Substring(iStart, iEnd - iStart).Trim(CType(vbTab & ", <>", Char()))

@@ -137,7 +137,7 @@ Public Class clsSMTPServer
                             sSMTP.Send(Encoding.Default.GetBytes("250 localhost" & vbCrLf))
                         Case "MAIL"
                             sFromEmail = sInputData.Substring(sInputData.IndexOf(":") + 1)
-                            sFromEmail = sFromEmail.Trim(" "c, CChar("<"), CChar(">"))
+                            sFromEmail = sFromEmail.Trim(" "c, "<"c, ">"c)
 
                             If sFromEmail.ToLower.IndexOf(Settings.Username.ToLower) > -1 Then
                                 sSMTP.Send(Encoding.Default.GetBytes("250 Sender <" & sFromEmail & "> Ok" & vbCrLf))
@@ -147,7 +147,7 @@ Public Class clsSMTPServer
                             End If
                         Case "RCPT"
                             sToEmail = sInputData.Substring(sInputData.IndexOf(":") + 1)
-                            sToEmail = sToEmail.Trim(" "c, CChar("<"), CChar(">"))
+                            sToEmail = sToEmail.Trim(" "c, "<"c, ">"c)
 
                             ' check if it's an admin command
                             If sToEmail.ToLower.IndexOf("@pgtgm") > -1 Then
