@@ -489,7 +489,6 @@ Public Class clsMailHandler
 
         ' A failed sign-in shows a dialog and does not throw, so the session stays empty.
         If m_sSIDCookie = "" Then
-            m_sSIDCookie = ""
             cDebug.WriteLine("Unable to obtain gmail cookie")
             MessageBox.Show("Unable to obtain the Gmail cookie." & vbCrLf & vbCrLf & "This normally means that your username or password is probably incorrect!", "Username/Password Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Else
@@ -501,7 +500,7 @@ Public Class clsMailHandler
 
                 ' GV is not sent as a header. It is read from the page text after cookieVal= " up
                 ' to the next quote and prefixed with "GV=".
-                m_sGVCookie = sRawData.Substring(sRawData.IndexOf("cookieVal= """ & "") + "cookieVal= """.Length)
+                m_sGVCookie = sRawData.Substring(sRawData.IndexOf("cookieVal= """) + "cookieVal= """.Length)
                 m_sGVCookie = "GV=" & m_sGVCookie.Substring(0, m_sGVCookie.IndexOf(""""))
             Catch ex As Exception
                 cDebug.WriteLine("!! GetCookies caused error: " & ex.Message)
@@ -536,7 +535,7 @@ Public Class clsMailHandler
             sTempBuffer = DownloadData("https://gmail.google.com/gmail?view=cv&search=inbox&th=" & sMessageID, "http://gmail.google.com/gmail?search=inbox&view=tl&start=0&init=1&init=1", GVCookie & "; " & GATCookie & "; " & SIDCookie & "; " & SGMCookie)
 
             'sneaky jscript hack to get the message subject :)
-            sTempBuffer = sTempBuffer.Substring(sTempBuffer.IndexOf("D([""cs"",""" & "") + "D([""cs"",""".Length + sMessageID.Length + 3)
+            sTempBuffer = sTempBuffer.Substring(sTempBuffer.IndexOf("D([""cs"",""") + "D([""cs"",""".Length + sMessageID.Length + 3)
             mTempMsg.Subject = sTempBuffer.Substring(sTempBuffer.IndexOf(""""))
 
             sTempBuffer = sTempBuffer.Substring(sTempBuffer.IndexOf("D([""mi"",") + "D([""mi"",".Length)
@@ -650,7 +649,7 @@ Public Class clsMailHandler
         'Runs a message command on the message specified. E.g. delete a message entirely from the server.
         cDebug.WriteLine("& ExecMessageCommand was called: " & sMessageID)
 
-        Dim sCommand, sTemp, sThings As String
+        Dim sCommand, sThings As String
 
         Try
             If SIDCookie.Length = 0 Then Login()
@@ -669,7 +668,7 @@ Public Class clsMailHandler
             sThings = "act=" & sCommand & "&at=" & GATCookie.Substring(GATCookie.IndexOf("=") + 1) & "&t=" & sMessageID
 
             'Run the command
-            sTemp = DownloadData("https://gmail.google.com/gmail?search=inbox&view=tl&start=0", "http://gmail.google.com/gmail?search=inbox&view=tl&start=0&init=1&init=1", GVCookie & "; " & GATCookie & "; " & SIDCookie & "; " & SGMCookie, "Content-Type: application/x-www-form-urlencoded", sThings)
+            DownloadData("https://gmail.google.com/gmail?search=inbox&view=tl&start=0", "http://gmail.google.com/gmail?search=inbox&view=tl&start=0&init=1&init=1", GVCookie & "; " & GATCookie & "; " & SIDCookie & "; " & SGMCookie, "Content-Type: application/x-www-form-urlencoded", sThings)
         Catch ex As Exception
             cDebug.WriteLine("!! ExecMessageCommand caused error: " & ex.Message)
         End Try
@@ -761,14 +760,12 @@ Public Class clsMailHandler
 
     Public Function SendEmail(ByVal sTo As String, ByVal sData As String) As Boolean
         cDebug.WriteLine("& SendEmail was called: " & sTo)
-        Dim wcClient As WebClient
         Dim rRandom As Random
         Dim sBoundary As String
         Dim sResponse As String
 
         Try
             RaiseEvent SendingMessage(sTo)
-            wcClient = New WebClient
             rRandom = New Random
             ' The boundary is a fixed prefix plus 7 random digits.
             sBoundary = "---------------------------29656216" & rRandom.Next(1000000, 9999999)
