@@ -419,8 +419,8 @@ Public Class clsMailHandler
                 sLine = sMessageArray(i)
 
                 Dim mTempMsg As New Message
-                iStart = sLine.IndexOf(Chr(34)) + 1 'Starts after the first speech mark
-                iEnd = sLine.IndexOf(Chr(34), iStart) 'Ends on the next speech mark
+                iStart = sLine.IndexOf(ControlChars.Quote) + 1 'Starts after the first speech mark
+                iEnd = sLine.IndexOf(ControlChars.Quote, iStart) 'Ends on the next speech mark
 
                 mTempMsg.MailID = sLine.Substring(iStart, iEnd - iStart) 'This should now contain the unique mailID
 
@@ -429,11 +429,11 @@ Public Class clsMailHandler
                 If sLine.Substring(iEnd + 2, 1) = "0" Then mTempMsg.Read = True Else mTempMsg.Read = False 'Checks if the message is read or unread by checking to see of the next character after 
                 'the mailID was a 0 or 1
 
-                iStart = sLine.IndexOf(Chr(34), iEnd + 2)
+                iStart = sLine.IndexOf(ControlChars.Quote, iEnd + 2)
                 ' iEnd stops one short of the closing quote, so Substring(iStart + 1, iEnd -
                 ' iStart) takes exactly the text between the quotes. For example, quotes at 10 and
                 ' 20 give iEnd 19 and Substring(11, 9).
-                iEnd = sLine.IndexOf(Chr(34), iStart + 1) - 1
+                iEnd = sLine.IndexOf(ControlChars.Quote, iStart + 1) - 1
                 mTempMsg.Time = sLine.Substring(iStart + 1, iEnd - iStart).Replace("\<b\>", "").Replace("\</b\>", "")
 
                 iStart = sLine.IndexOf("_user_") + "_user_".Length 'Starts after _user_ (e.g. the From email address is given on the form _user_email@domain.com)
@@ -447,12 +447,12 @@ Public Class clsMailHandler
 
                 ' Two quote searches with +3 skip past the next two quoted fields, so the text
                 ' taken as Subject comes from the field after them.
-                iStart = sLine.IndexOf(Chr(34), iEnd) + 3 'This picks up the message preview - sometimes it's good
-                iStart = sLine.IndexOf(Chr(34), iStart) + 3 'This picks up the message preview - sometimes it's good
-                iEnd = sLine.IndexOf(Chr(34), iStart) 'for multiline messages. Who needs the subject when there's the message content? 
+                iStart = sLine.IndexOf(ControlChars.Quote, iEnd) + 3 'This picks up the message preview - sometimes it's good
+                iStart = sLine.IndexOf(ControlChars.Quote, iStart) + 3 'This picks up the message preview - sometimes it's good
+                iEnd = sLine.IndexOf(ControlChars.Quote, iStart) 'for multiline messages. Who needs the subject when there's the message content? 
                 mTempMsg.Subject = sLine.Substring(iStart, iEnd - iStart).Replace("\<b\>", "").Replace("\</b\>", "")
 
-                iStart = sLine.IndexOf(Chr(34), iEnd + 3)
+                iStart = sLine.IndexOf(ControlChars.Quote, iEnd + 3)
                 mTempMsg.MessagePreview = sLine.Substring(iEnd + 3, iStart - iEnd - 3)
 
                 mTempArray(i) = mTempMsg
@@ -593,7 +593,7 @@ Public Class clsMailHandler
 
             sMain = sTempBuffer.Remove(0, sTempBuffer.IndexOf("D([""mb"",""") + "D([""mb"",""".Length)
             ' The body runs up to the first line feed, without the 4 characters just before it.
-            mTempMsg.MessageText = sMain.Substring(0, sMain.IndexOf(Chr(10)) - 4)
+            mTempMsg.MessageText = sMain.Substring(0, sMain.IndexOf(ControlChars.Lf) - 4)
             ' This holds the upper bound of SubMessages, which is the count minus one, or -1 when
             ' there are no earlier messages.
             mTempMsg.SubMsgCount = mTempArray.GetUpperBound(0)
@@ -735,9 +735,9 @@ Public Class clsMailHandler
                 ' Inside each list, only the even-numbered lines (0, 2, 4…) are kept, and the last
                 ' split element is always dropped. For example, five elements a–e keep a and c.
                 For i = 1 To sArray.GetUpperBound(0)
-                    sSubPart = sArray(i).Split(CChar(Chr(10)))
+                    sSubPart = sArray(i).Split(ControlChars.Lf)
                     For iSub = 0 To sSubPart.GetUpperBound(0) - 1
-                        If iSub Mod 2 = 0 Then sTemp &= sSubPart(iSub) & Chr(10)
+                        If iSub Mod 2 = 0 Then sTemp &= sSubPart(iSub) & vbLf
                     Next
                 Next
 
@@ -745,7 +745,7 @@ Public Class clsMailHandler
                 ' being emptied.
                 If sTemp.Length > 0 Then
                     sTemp = sTemp.Substring(0, sTemp.Length - 1)
-                    m_mMessageArray = ParseMessageArray(sTemp.Split(CChar(Chr(10))))
+                    m_mMessageArray = ParseMessageArray(sTemp.Split(ControlChars.Lf))
                 End If
             Catch ex As Exception
                 cDebug.WriteLine("!! RefreshMessageList caused error: " & ex.Message)

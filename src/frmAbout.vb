@@ -23,20 +23,20 @@ Partial Public Class frmAbout
             ' and closed first.
             strCmd = "stop midi"
             strRet = ""
-            mciSendString(strCmd, strRet, 0&, 0&)
+            mciSendString(strCmd, strRet, 0, IntPtr.Zero)
 
             strCmd = "close midi"
             strRet = ""
-            mciSendString(strCmd, strRet, 0&, 0&)
+            mciSendString(strCmd, strRet, 0, IntPtr.Zero)
 
             ' A bare file name resolves against the current directory, where Load writes the tune.
             strCmd = "open sequencer!" & sMidiFile & " alias midi"
             strRet = ""
-            mciSendString(strCmd, strRet, 0&, 0&)
+            mciSendString(strCmd, strRet, 0, IntPtr.Zero)
 
             strCmd = "play midi"
             strRet = ""
-            mciSendString(strCmd, strRet, 0&, 0&)
+            mciSendString(strCmd, strRet, 0, IntPtr.Zero)
         Catch ex As Exception
             cDebug.WriteLine("!! PlayMidiFile caused error: " & ex.Message)
         End Try
@@ -70,7 +70,7 @@ Partial Public Class frmAbout
 
         strCmd = "close midi"
         strRet = ""
-        mciSendString(strCmd, strRet, 0&, 0&)
+        mciSendString(strCmd, strRet, 0, IntPtr.Zero)
     End Sub
 
     Private Sub lnkPGtGM_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkPGtGM.LinkClicked
@@ -90,7 +90,7 @@ Partial Public Class frmAbout
             ' Closing rather than stopping lets a later check reopen the alias and start over.
             strCmd = "close midi"
             strRet = ""
-            mciSendString(strCmd, strRet, 0&, 0&)
+            mciSendString(strCmd, strRet, 0, IntPtr.Zero)
         End If
     End Sub
 
