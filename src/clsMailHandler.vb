@@ -329,20 +329,20 @@ Public Class clsMailHandler
         ssloOptions.Flags = SecurityFlags.Default
         ssloOptions.AllowedAlgorithms = SslAlgorithms.SECURE_CIPHERS
         Dim sRawData As String
-        Dim ssTest As New SecureSocket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp, ssloOptions)
+        Dim ssConnection As New SecureSocket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp, ssloOptions)
 
         ' Only the first resolved address is tried, on port 443.
-        ssTest.Connect(New System.Net.IPEndPoint(System.Net.Dns.Resolve(sHost).AddressList(0), 443))
+        ssConnection.Connect(New System.Net.IPEndPoint(System.Net.Dns.Resolve(sHost).AddressList(0), 443))
 
-        If ssTest.Connected = False Then
+        If ssConnection.Connected = False Then
             Throw New Exception("Could not connect to SSL target")
         Else
-            ssTest.Send(System.Text.Encoding.Default.GetBytes(sSendData)) 'Send the request that'll generate the cookie
+            ssConnection.Send(System.Text.Encoding.Default.GetBytes(sSendData)) 'Send the request that'll generate the cookie
             Dim bFullBytes(1024) As Byte
             Dim iByteCount As Short
 
             While True
-                iByteCount = ssTest.Receive(bFullBytes) 'Scoop up the cookie
+                iByteCount = ssConnection.Receive(bFullBytes) 'Scoop up the cookie
                 ' The reply may come in pieces of any size, so reading goes on until the server
                 ' closes the connection, as the request's "Connection: close" asks.
                 If iByteCount = 0 Then
@@ -649,7 +649,7 @@ Public Class clsMailHandler
         'Runs a message command on the message specified. E.g. delete a message entirely from the server.
         cDebug.WriteLine("& ExecMessageCommand was called: " & sMessageID)
 
-        Dim sCommand, sThings As String
+        Dim sCommand, sPOSTData As String
 
         Try
             If SIDCookie.Length = 0 Then Login()
@@ -665,10 +665,10 @@ Public Class clsMailHandler
             End Select
 
             ' The at token is the GAT cookie value after its "=".
-            sThings = "act=" & sCommand & "&at=" & GATCookie.Substring(GATCookie.IndexOf("=") + 1) & "&t=" & sMessageID
+            sPOSTData = "act=" & sCommand & "&at=" & GATCookie.Substring(GATCookie.IndexOf("=") + 1) & "&t=" & sMessageID
 
             'Run the command
-            DownloadData("https://gmail.google.com/gmail?search=inbox&view=tl&start=0", "http://gmail.google.com/gmail?search=inbox&view=tl&start=0&init=1&init=1", GVCookie & "; " & GATCookie & "; " & SIDCookie & "; " & SGMCookie, "Content-Type: application/x-www-form-urlencoded", sThings)
+            DownloadData("https://gmail.google.com/gmail?search=inbox&view=tl&start=0", "http://gmail.google.com/gmail?search=inbox&view=tl&start=0&init=1&init=1", GVCookie & "; " & GATCookie & "; " & SIDCookie & "; " & SGMCookie, "Content-Type: application/x-www-form-urlencoded", sPOSTData)
         Catch ex As Exception
             cDebug.WriteLine("!! ExecMessageCommand caused error: " & ex.Message)
         End Try
@@ -970,7 +970,7 @@ Public Class clsMailHandler
             Dim aAttach() As Attachment
             Dim ss2Parts(), ss2BaseMime As String
             Dim ssMimeHeader, ssMimeMessage As String
-            Dim sa, sTemp As String
+            Dim sPartText, sTemp As String
             Dim j As Short
 
             ' Headers and body are split at the first blank line, and the method throws if there
@@ -1033,14 +1033,14 @@ Public Class clsMailHandler
 
                         For x = 1 To ss2Parts.GetUpperBound(0) - 1
                             ss2BaseMime = ss2Parts(x).Substring(0, ss2Parts(x).IndexOf(vbCrLf & vbCrLf))
-                            sa = ss2Parts(x).Substring(ss2Parts(x).IndexOf(vbCrLf & vbCrLf) + 4)
+                            sPartText = ss2Parts(x).Substring(ss2Parts(x).IndexOf(vbCrLf & vbCrLf) + 4)
                             If ss2BaseMime.ToLower.IndexOf("text/plain") > -1 Then
-                                mOutput.MessageText = sa
+                                mOutput.MessageText = sPartText
                             End If
                         Next
                     ElseIf ssMimeHeader.ToLower.IndexOf("text/plain") > -1 Then
-                        sa = sParts(i).Substring(sParts(i).IndexOf(vbCrLf & vbCrLf) + 4)
-                        mOutput.MessageText = sa
+                        sPartText = sParts(i).Substring(sParts(i).IndexOf(vbCrLf & vbCrLf) + 4)
+                        mOutput.MessageText = sPartText
                     ElseIf ssMimeHeader.ToLower.IndexOf("base64") > -1 And ssMimeHeader.ToLower.IndexOf("attachment") > -1 Then
                         'This has an attachment. WoooooooooooooOOOOOOOOOOOOO!!!
                         sAttachHeader = sParts(i).Substring(0, sParts(i).IndexOf(vbCrLf & vbCrLf))
