@@ -373,7 +373,7 @@ Public Class clsMailHandler
             GlobalProxySelection.Select = wpProxy
         Else
             'UseProxy = False or use OS-specified proxy settings
-            GlobalProxySelection.Select() = WebProxy.GetDefaultProxy() 'Use OS-specified proxy settings
+            GlobalProxySelection.Select = WebProxy.GetDefaultProxy() 'Use OS-specified proxy settings
         End If
 
         Dim csRaw() As Byte

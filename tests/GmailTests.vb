@@ -1,5 +1,5 @@
 ''' <summary>
-''' The mail handler's jobs through cGmail and Settings, as the program joins them, against the
+''' The mail handler through cGmail and Settings, as the program uses them, against the
 ''' Gmail stand-in.
 ''' </summary>
 Public Class GmailTests

@@ -121,7 +121,7 @@ Module GmailStandIn
     End Sub
 
     ''' <summary>
-    ''' Reads one request, answers it in one write and closes the connection.
+    ''' Reads one request, answers it and closes the connection.
     ''' </summary>
     Sub Serve(ByVal tcClient As TcpClient, ByVal bTls As Boolean)
         Try
